@@ -1,0 +1,164 @@
+' The data layer of the cash batch: the tables cashMain2 (header) and cashDtl2 (lines) of
+' schema.sql, and the batch numbers, through System.Data.SqlClient with parameters.
+Imports System.Collections.Generic
+Imports System.Data.SqlClient
+Imports MyAutoUpdateDBData.EnumClass
+Imports MyDBTools.DBBaseTool
+Imports MyDBTools.DBSQLTool
+
+Namespace Global.DB.TrlBatch.DAT.DAL
+
+    Friend Module TableTool
+        ''' <summary>A table of the columns given as name and type, in pairs.</summary>
+        Public Function NewTable(ByVal ParamArray parColumns() As Object) As DataTable
+            Dim objDT As New DataTable
+            For i As Integer = 0 To parColumns.Length - 1 Step 2
+                objDT.Columns.Add(CStr(parColumns(i)), CType(parColumns(i + 1), Type))
+            Next
+            Return objDT
+        End Function
+
+        ''' <summary>Runs parSql once for each parameter set, on the transaction handed in, or on a
+        ''' connection and transaction of its own when none is. With parDT, the rows are read into it.</summary>
+        Public Function RunSql(ByVal parSql As String, ByVal parSets As IEnumerable(Of ParameterCollection), ByVal parDT As DataTable,
+                               ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction) As DataTable
+            Dim objCmd As SqlCommand = Nothing
+            Dim bolOwn As Boolean = CheckConnection(objCmd, parTrans, parCn)
+            Try
+                objCmd.CommandText = parSql
+                For Each objP As ParameterCollection In parSets
+                    objCmd.Parameters.Clear()
+                    For Each objKV As KeyValuePair(Of String, Object) In objP
+                        objCmd.Parameters.AddWithValue("@" & objKV.Key, objKV.Value)
+                    Next
+                    If parDT Is Nothing Then
+                        objCmd.ExecuteNonQuery()
+                    Else
+                        Using objDA As New SqlDataAdapter(objCmd)
+                            objDA.Fill(parDT)
+                        End Using
+                    End If
+                Next
+                If bolOwn Then parTrans.Commit()
+                Return parDT
+            Finally
+                If bolOwn Then CloseCn(parCn, objCmd, parTrans)
+            End Try
+        End Function
+
+        ''' <summary>Inserts (Add, Insert), updates or deletes every row of parDT by its key columns.</summary>
+        Public Sub WriteRows(ByVal parDT As DataTable, ByVal parTable As String, ByVal parKeys() As String, ByVal parType As SqlDMLType,
+                             ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+            Dim lstColumns As New List(Of String)
+            For Each objCol As DataColumn In parDT.Columns
+                lstColumns.Add(objCol.ColumnName)
+            Next
+            Dim strWhere As String = " WHERE " & String.Join(" AND ", Array.ConvertAll(parKeys, Function(c) c & " = @" & c))
+            Dim strSql As String
+            Select Case parType
+                Case SqlDMLType.Update
+                    Dim lstSets As List(Of String) = lstColumns.FindAll(Function(c) Array.IndexOf(parKeys, c) < 0)
+                    strSql = "UPDATE " & parTable & " SET " & String.Join(", ", lstSets.ConvertAll(Function(c) c & " = @" & c)) & strWhere
+                Case SqlDMLType.Delete
+                    strSql = "DELETE FROM " & parTable & strWhere
+                Case Else
+                    strSql = "INSERT INTO " & parTable & " (" & String.Join(", ", lstColumns) & ") VALUES (@" & String.Join(", @", lstColumns) & ")"
+            End Select
+
+            Dim lstSets2 As New List(Of ParameterCollection)
+            For Each objDR As DataRow In parDT.Rows
+                Dim objP As New ParameterCollection
+                For Each strColumn As String In lstColumns
+                    objP(strColumn) = objDR(strColumn)
+                Next
+                lstSets2.Add(objP)
+            Next
+            RunSql(strSql, lstSets2, Nothing, parCn, parTrans)
+        End Sub
+
+        Public Function Params(ByVal parYear As Integer, ByVal parNo As Integer) As ParameterCollection
+            Return New ParameterCollection From {{"csmYear", parYear}, {"csmNo", parNo}}
+        End Function
+    End Module
+
+    ''' <summary>The header of a cash batch, keyed by year and number.</summary>
+    Public Class CashMain2
+        Public Shared Function GetEmptyDT() As DataTable
+            Return NewTable("csmYear", GetType(Integer), "csmNo", GetType(Integer), "csmKind", GetType(String),
+                            "csmCnt", GetType(Integer), "csmMoney", GetType(Double), "csmSDate", GetType(String),
+                            "csmEDate", GetType(String), "csmBatchNo", GetType(String), "csmMemo", GetType(String))
+        End Function
+
+        ''' <summary>The header of one year and number; parP gets the parameters it was read with.
+        ''' The controls pass Nothing for the three conditions between, and none is applied.</summary>
+        Public Shared Function GetSelectDT(ByVal parYear As Integer, ByVal parNo As Integer, ByVal parCond1 As Object, ByVal parCond2 As Object,
+                                           ByVal parCond3 As Object, ByRef parP As ParameterCollection, ByVal parCmd As SqlCommand,
+                                           ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction) As DataTable
+            parP = Params(parYear, parNo)
+            Return RunSql("SELECT * FROM cashMain2 WHERE csmYear = @csmYear AND csmNo = @csmNo", {parP}, GetEmptyDT(), parCn, parTrans)
+        End Function
+
+        Public Shared Sub AutoUpdateDataToDBSrv(ByVal parDT As DataTable, ByVal parType As SqlDMLType, ByVal parCmd As SqlCommand,
+                                                ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+            WriteRows(parDT, "cashMain2", {"csmYear", "csmNo"}, parType, parCn, parTrans)
+        End Sub
+    End Class
+
+    ''' <summary>The lines of a cash batch, keyed by year, number and order number.</summary>
+    Public Class CashDtl2
+        Public Shared Function GetEmptyDT() As DataTable
+            Return NewTable("csmYear", GetType(Integer), "csmNo", GetType(Integer), "csmOrderFlag", GetType(Integer),
+                            "acmWordNum", GetType(String), "acvMoney", GetType(Double), "csmPassFlag", GetType(String),
+                            "csmRejectFlag", GetType(String), "csmRejectCause", GetType(String))
+        End Function
+
+        ''' <summary>The lines of one year and number, in order.</summary>
+        Public Shared Function GetSelectDT(ByVal parYear As Integer, ByVal parNo As Integer) As DataTable
+            Return RunSql("SELECT * FROM cashDtl2 WHERE csmYear = @csmYear AND csmNo = @csmNo ORDER BY csmOrderFlag",
+                          {Params(parYear, parNo)}, GetEmptyDT(), Nothing, Nothing)
+        End Function
+
+        Public Shared Sub AutoUpdateDataToDBSrv(ByVal parDT As DataTable, ByVal parType As SqlDMLType, ByVal parCmd As SqlCommand,
+                                                ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+            WriteRows(parDT, "cashDtl2", {"csmYear", "csmNo", "csmOrderFlag"}, parType, parCn, parTrans)
+        End Sub
+
+        ''' <summary>Removes the line of that order number, or with 0 every line of the batch.</summary>
+        Public Shared Sub DeleteData(ByVal parYear As Integer, ByVal parNo As Integer, ByVal parOrderFlag As Integer, ByVal parCmd As SqlCommand,
+                                     ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+            Dim objP As ParameterCollection = Params(parYear, parNo)
+            objP("csmOrderFlag") = parOrderFlag
+            RunSql("DELETE FROM cashDtl2 WHERE csmYear = @csmYear AND csmNo = @csmNo AND (@csmOrderFlag = 0 OR csmOrderFlag = @csmOrderFlag)",
+                   {objP}, Nothing, parCn, parTrans)
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace Global.DB.MixBatch.DAT
+
+    ''' <summary>Batch numbers, which the batches of every kind of a year share.</summary>
+    Public Class MixBatchFun
+        ''' <summary>One above the highest batch number of the year (parFlag, True from the controls, is not used).</summary>
+        Public Shared Function GetNewMixBatchNo(ByVal parYear As Integer, ByVal parFlag As Boolean, ByVal parCn As SqlConnection,
+                                                ByVal parTrans As SqlTransaction) As String
+            Dim objDT As DataTable = DB.TrlBatch.DAT.DAL.RunSql(
+                "SELECT COALESCE(MAX(CAST(csmBatchNo AS int)), 0) + 1 FROM cashMain2 WHERE csmYear = @csmYear",
+                {New ParameterCollection From {{"csmYear", parYear}}}, New DataTable, parCn, parTrans)
+            Return CStr(objDT.Rows(0)(0))
+        End Function
+
+        ''' <summary>Throws unless the batch number is stored in the year for batch parCsmNo alone
+        ''' (the two flags, True from the controls, are not used).</summary>
+        Public Shared Sub ChkCsmBatchNo(ByVal parBatchNo As String, ByVal parYear As Integer, ByVal parCsmNo As Integer, ByVal parFlag1 As Boolean,
+                                        ByVal parFlag2 As Boolean, ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+            Dim objP As New ParameterCollection From {{"csmYear", parYear}, {"csmBatchNo", parBatchNo}}
+            Dim objDT As DataTable = DB.TrlBatch.DAT.DAL.RunSql(
+                "SELECT csmNo FROM cashMain2 WHERE csmYear = @csmYear AND csmBatchNo = @csmBatchNo", {objP}, New DataTable, parCn, parTrans)
+            If objDT.Rows.Count <> 1 OrElse CInt(objDT.Rows(0)(0)) <> parCsmNo Then
+                Throw New Exception("Batch number " & parBatchNo & " of year " & parYear & " is not held by batch " & parCsmNo & " alone.")
+            End If
+        End Sub
+    End Class
+
+End Namespace
