@@ -188,7 +188,8 @@ Public Class UCCashDtl2
         Dim maxOrderFlag As Integer = 0
         ' The descending sort puts the highest csmOrderFlag first, so rows already numbered
         ' keep their numbers and new ones continue after it. An empty grid or all-empty flags
-        ' leave the maximum at 0.
+        ' leave the maximum at 0. The filter of an earlier call is cleared first.
+        objGridDT.DefaultView.RowFilter = ""
         objGridDT.DefaultView.Sort = " csmOrderFlag Desc "
 
         If (objGridDT.DefaultView.Count > 0) Then
