@@ -1,6 +1,7 @@
 ' The example host page: it hands the two controls their parameters, year, number, session key
 ' and page action, and calls their Add, Edit, Save, Delete and Cancel. The query string gives
 ' year, no, mode ("2" is review), csmKind and pass ("1" sets DtlPass).
+Imports System.Web.UI.WebControls
 Imports MyCoreTools
 Imports DB.TrlBatch.DAT.DAL
 
@@ -15,7 +16,7 @@ Public Class DefaultPage
     Protected txtWordNum, txtMoney As TextBox
     Protected lblMessage As Label
 
-    Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+    Private Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
         Dim objParams As New ParamsBox
         objParams("mode") = Request.QueryString("mode") & ""
         objParams("csmKind") = Request.QueryString("csmKind") & ""
@@ -29,7 +30,7 @@ Public Class DefaultPage
         SetAction(If(ViewState("PageAction"), EnumFun.PageAction.Normal))
     End Sub
 
-    Private Sub SetAction(ByVal parAction As EnumFun.PageAction)
+    Private Sub SetAction(parAction As EnumFun.PageAction)
         ViewState("PageAction") = parAction
         ucMain.PageAction = parAction
         ucDtl.PageAction = parAction
@@ -37,21 +38,21 @@ Public Class DefaultPage
         ucDtl.csmNo = ucMain.csmNo
     End Sub
 
-    Private Sub btnAdd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnAdd.Click
+    Private Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
         SetAction(EnumFun.PageAction.Add)
         ucMain.AddData()
         ucDtl.AddData()
         Session(SessionKey) = CashDtl2.GetEmptyDT()
     End Sub
 
-    Private Sub btnEdit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnEdit.Click
+    Private Sub btnEdit_Click(sender As Object, e As EventArgs) Handles btnEdit.Click
         SetAction(EnumFun.PageAction.Edit)
         ucMain.EditData()
         ucDtl.EditData()
     End Sub
 
     ''' <summary>Gives the batch being added or edited a new line, through Session(SessionID).</summary>
-    Private Sub btnAddLine_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnAddLine.Click
+    Private Sub btnAddLine_Click(sender As Object, e As EventArgs) Handles btnAddLine.Click
         Dim objDT As DataTable = Session(SessionKey)
         Dim objDR As DataRow = objDT.NewRow()
         objDR("csmYear") = ucMain.csmYear
@@ -61,7 +62,7 @@ Public Class DefaultPage
         objDT.Rows.Add(objDR)
     End Sub
 
-    Private Sub btnSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSave.Click
+    Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
         Try
             ucMain.csmMoney = ucDtl.GetTotalMoney
             ucMain.csmCnt = ucDtl.GetDataCnt
@@ -73,12 +74,12 @@ Public Class DefaultPage
         End Try
     End Sub
 
-    Private Sub btnDelete_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDelete.Click
+    Private Sub btnDelete_Click(sender As Object, e As EventArgs) Handles btnDelete.Click
         ucMain.DeleteData()
         ucDtl.DeleteData()
     End Sub
 
-    Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnCancel.Click
+    Private Sub btnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
         ucMain.CancelData()
         ucDtl.CancelData()
         ViewState.Remove("PageAction")

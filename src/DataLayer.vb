@@ -10,7 +10,7 @@ Namespace Global.DB.TrlBatch.DAT.DAL
 
     Friend Module TableTool
         ''' <summary>A table of the columns given as name and type, in pairs.</summary>
-        Public Function NewTable(ByVal ParamArray parColumns() As Object) As DataTable
+        Public Function NewTable(ParamArray parColumns() As Object) As DataTable
             Dim objDT As New DataTable
             For i As Integer = 0 To parColumns.Length - 1 Step 2
                 objDT.Columns.Add(CStr(parColumns(i)), CType(parColumns(i + 1), Type))
@@ -20,8 +20,8 @@ Namespace Global.DB.TrlBatch.DAT.DAL
 
         ''' <summary>Runs parSql once for each parameter set, on the transaction handed in, or on a
         ''' connection and transaction of its own when none is. With parDT, the rows are read into it.</summary>
-        Public Function RunSql(ByVal parSql As String, ByVal parSets As IEnumerable(Of ParameterCollection), ByVal parDT As DataTable,
-                               ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction) As DataTable
+        Public Function RunSql(parSql As String, parSets As IEnumerable(Of ParameterCollection), parDT As DataTable,
+                               parCn As SqlConnection, parTrans As SqlTransaction) As DataTable
             Dim objCmd As SqlCommand = Nothing
             Dim bolOwn As Boolean = CheckConnection(objCmd, parTrans, parCn)
             Try
@@ -47,8 +47,8 @@ Namespace Global.DB.TrlBatch.DAT.DAL
         End Function
 
         ''' <summary>Inserts (Add, Insert), updates or deletes every row of parDT by its key columns.</summary>
-        Public Sub WriteRows(ByVal parDT As DataTable, ByVal parTable As String, ByVal parKeys() As String, ByVal parType As SqlDMLType,
-                             ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+        Public Sub WriteRows(parDT As DataTable, parTable As String, parKeys() As String, parType As SqlDMLType,
+                             parCn As SqlConnection, parTrans As SqlTransaction)
             Dim lstColumns As New List(Of String)
             For Each objCol As DataColumn In parDT.Columns
                 lstColumns.Add(objCol.ColumnName)
@@ -76,7 +76,7 @@ Namespace Global.DB.TrlBatch.DAT.DAL
             RunSql(strSql, lstSets2, Nothing, parCn, parTrans)
         End Sub
 
-        Public Function Params(ByVal parYear As Integer, ByVal parNo As Integer) As ParameterCollection
+        Public Function Params(parYear As Integer, parNo As Integer) As ParameterCollection
             Return New ParameterCollection From {{"csmYear", parYear}, {"csmNo", parNo}}
         End Function
     End Module
@@ -91,15 +91,15 @@ Namespace Global.DB.TrlBatch.DAT.DAL
 
         ''' <summary>The header of one year and number; parP gets the parameters it was read with.
         ''' The controls pass Nothing for the three conditions between, and none is applied.</summary>
-        Public Shared Function GetSelectDT(ByVal parYear As Integer, ByVal parNo As Integer, ByVal parCond1 As Object, ByVal parCond2 As Object,
-                                           ByVal parCond3 As Object, ByRef parP As ParameterCollection, ByVal parCmd As SqlCommand,
-                                           ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction) As DataTable
+        Public Shared Function GetSelectDT(parYear As Integer, parNo As Integer, parCond1 As Object, parCond2 As Object,
+                                           parCond3 As Object, ByRef parP As ParameterCollection, parCmd As SqlCommand,
+                                           parCn As SqlConnection, parTrans As SqlTransaction) As DataTable
             parP = Params(parYear, parNo)
             Return RunSql("SELECT * FROM cashMain2 WHERE csmYear = @csmYear AND csmNo = @csmNo", {parP}, GetEmptyDT(), parCn, parTrans)
         End Function
 
-        Public Shared Sub AutoUpdateDataToDBSrv(ByVal parDT As DataTable, ByVal parType As SqlDMLType, ByVal parCmd As SqlCommand,
-                                                ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+        Public Shared Sub AutoUpdateDataToDBSrv(parDT As DataTable, parType As SqlDMLType, parCmd As SqlCommand,
+                                                parCn As SqlConnection, parTrans As SqlTransaction)
             WriteRows(parDT, "cashMain2", {"csmYear", "csmNo"}, parType, parCn, parTrans)
         End Sub
     End Class
@@ -113,19 +113,19 @@ Namespace Global.DB.TrlBatch.DAT.DAL
         End Function
 
         ''' <summary>The lines of one year and number, in order.</summary>
-        Public Shared Function GetSelectDT(ByVal parYear As Integer, ByVal parNo As Integer) As DataTable
+        Public Shared Function GetSelectDT(parYear As Integer, parNo As Integer) As DataTable
             Return RunSql("SELECT * FROM cashDtl2 WHERE csmYear = @csmYear AND csmNo = @csmNo ORDER BY csmOrderFlag",
                           {Params(parYear, parNo)}, GetEmptyDT(), Nothing, Nothing)
         End Function
 
-        Public Shared Sub AutoUpdateDataToDBSrv(ByVal parDT As DataTable, ByVal parType As SqlDMLType, ByVal parCmd As SqlCommand,
-                                                ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+        Public Shared Sub AutoUpdateDataToDBSrv(parDT As DataTable, parType As SqlDMLType, parCmd As SqlCommand,
+                                                parCn As SqlConnection, parTrans As SqlTransaction)
             WriteRows(parDT, "cashDtl2", {"csmYear", "csmNo", "csmOrderFlag"}, parType, parCn, parTrans)
         End Sub
 
         ''' <summary>Removes the line of that order number, or with 0 every line of the batch.</summary>
-        Public Shared Sub DeleteData(ByVal parYear As Integer, ByVal parNo As Integer, ByVal parOrderFlag As Integer, ByVal parCmd As SqlCommand,
-                                     ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+        Public Shared Sub DeleteData(parYear As Integer, parNo As Integer, parOrderFlag As Integer, parCmd As SqlCommand,
+                                     parCn As SqlConnection, parTrans As SqlTransaction)
             Dim objP As ParameterCollection = Params(parYear, parNo)
             objP("csmOrderFlag") = parOrderFlag
             RunSql("DELETE FROM cashDtl2 WHERE csmYear = @csmYear AND csmNo = @csmNo AND (@csmOrderFlag = 0 OR csmOrderFlag = @csmOrderFlag)",
@@ -140,8 +140,8 @@ Namespace Global.DB.MixBatch.DAT
     ''' <summary>Batch numbers, which the batches of every kind of a year share.</summary>
     Public Class MixBatchFun
         ''' <summary>One above the highest batch number of the year (parFlag, True from the controls, is not used).</summary>
-        Public Shared Function GetNewMixBatchNo(ByVal parYear As Integer, ByVal parFlag As Boolean, ByVal parCn As SqlConnection,
-                                                ByVal parTrans As SqlTransaction) As String
+        Public Shared Function GetNewMixBatchNo(parYear As Integer, parFlag As Boolean, parCn As SqlConnection,
+                                                parTrans As SqlTransaction) As String
             Dim objDT As DataTable = DB.TrlBatch.DAT.DAL.RunSql(
                 "SELECT COALESCE(MAX(CAST(csmBatchNo AS int)), 0) + 1 FROM cashMain2 WHERE csmYear = @csmYear",
                 {New ParameterCollection From {{"csmYear", parYear}}}, New DataTable, parCn, parTrans)
@@ -150,8 +150,8 @@ Namespace Global.DB.MixBatch.DAT
 
         ''' <summary>Throws unless the batch number is stored in the year for batch parCsmNo alone
         ''' (the two flags, True from the controls, are not used).</summary>
-        Public Shared Sub ChkCsmBatchNo(ByVal parBatchNo As String, ByVal parYear As Integer, ByVal parCsmNo As Integer, ByVal parFlag1 As Boolean,
-                                        ByVal parFlag2 As Boolean, ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction)
+        Public Shared Sub ChkCsmBatchNo(parBatchNo As String, parYear As Integer, parCsmNo As Integer, parFlag1 As Boolean,
+                                        parFlag2 As Boolean, parCn As SqlConnection, parTrans As SqlTransaction)
             Dim objP As New ParameterCollection From {{"csmYear", parYear}, {"csmBatchNo", parBatchNo}}
             Dim objDT As DataTable = DB.TrlBatch.DAT.DAL.RunSql(
                 "SELECT csmNo FROM cashMain2 WHERE csmYear = @csmYear AND csmBatchNo = @csmBatchNo", {objP}, New DataTable, parCn, parTrans)

@@ -10,13 +10,13 @@ Public Class Browser
     Private ReadOnly strUrl As String
     Public Page As String
 
-    Public Sub New(ByVal strQuery As String)
+    Public Sub New(strQuery As String)
         strUrl = ConfigurationManager.AppSettings("PageUrl") & strQuery
         Page = objClient.GetStringAsync(strUrl).Result
     End Sub
 
     ''' <summary>Posts the form as a click on the button, with the fields given as name, value pairs.</summary>
-    Public Sub Click(ByVal strButton As String, ByVal ParamArray strFields() As String)
+    Public Sub Click(strButton As String, ParamArray strFields() As String)
         Dim dicForm As New Dictionary(Of String, String)
         For Each objInput As Match In Regex.Matches(Page, "<input[^>]*>")
             Dim strType As String = Attribute(objInput.Value, "type")
@@ -32,19 +32,19 @@ Public Class Browser
     End Sub
 
     ''' <summary>The first input whose id holds strId.</summary>
-    Public Function Input(ByVal strId As String) As String
+    Public Function Input(strId As String) As String
         Return Regex.Match(Page, "<input[^>]*id=""[^""]*" & strId & "[^>]*>").Value
     End Function
 
-    Public Function Value(ByVal strId As String) As String
+    Public Function Value(strId As String) As String
         Return Attribute(Input(strId), "value")
     End Function
 
-    Private Shared Function Attribute(ByVal strTag As String, ByVal strName As String) As String
+    Private Shared Function Attribute(strTag As String, strName As String) As String
         Return Regex.Match(strTag, " " & strName & "=""([^""]*)""").Groups(1).Value
     End Function
 
-    Public Shared Function Sql(ByVal strSql As String, ByVal ParamArray objArgs() As Object) As DataTable
+    Public Shared Function Sql(strSql As String, ParamArray objArgs() As Object) As DataTable
         Using objCn As New SqlConnection(ConfigurationManager.ConnectionStrings("TrlBatch").ConnectionString)
             Dim objCmd As New SqlCommand(strSql, objCn)
             For i As Integer = 0 To objArgs.Length - 1

@@ -6,17 +6,17 @@ Public Class CashBatchTests
     Private Shared ReadOnly intYear As Integer = Today.Year - 1911
 
     ''' <summary>A stored batch of the default year: kind K, memo "stored", lines A1 (order 5) and A2 (order 7).</summary>
-    Private Shared Sub Seed(ByVal intNo As Integer)
+    Private Shared Sub Seed(intNo As Integer)
         Browser.Sql("INSERT INTO cashMain2 (csmYear, csmNo, csmKind, csmCnt, csmMoney, csmBatchNo, csmMemo) VALUES (@p0, @p1, 'K', 2, 30, @p2, 'stored')", intYear, intNo, "9" & intNo)
         Browser.Sql("INSERT INTO cashDtl2 (csmYear, csmNo, csmOrderFlag, acmWordNum, acvMoney, csmPassFlag, csmRejectFlag) VALUES (@p0, @p1, 5, 'A1', 10, '0', '0'), (@p0, @p1, 7, 'A2', 20, '0', '0')", intYear, intNo)
     End Sub
 
-    Private Shared Function Header(ByVal intNo As Integer) As DataRow
+    Private Shared Function Header(intNo As Integer) As DataRow
         Return Browser.Sql("SELECT * FROM cashMain2 WHERE csmYear = @p0 AND csmNo = @p1", intYear, intNo).Rows(0)
     End Function
 
     ''' <summary>The stored lines as voucher:order:pass:reject:cause, in order.</summary>
-    Private Shared Function Lines(ByVal intNo As Integer) As String
+    Private Shared Function Lines(intNo As Integer) As String
         Dim lstLines As New List(Of String)
         For Each objDR As DataRow In Browser.Sql("SELECT * FROM cashDtl2 WHERE csmYear = @p0 AND csmNo = @p1 ORDER BY csmOrderFlag", intYear, intNo).Rows
             lstLines.Add(String.Join(":", objDR("acmWordNum"), objDR("csmOrderFlag"), objDR("csmPassFlag"), objDR("csmRejectFlag"), objDR("csmRejectCause")))

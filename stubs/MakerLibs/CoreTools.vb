@@ -8,12 +8,12 @@ Namespace MyCoreTools
     Public Class ParamsBox
         Private ReadOnly objItems As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
-        Default Public Property Item(ByVal parKey As String) As Object
+        Default Public Property Item(parKey As String) As Object
             Get
                 If objItems.ContainsKey(parKey) Then Return objItems(parKey)
                 Return ""
             End Get
-            Set(ByVal value As Object)
+            Set(value As Object)
                 objItems(parKey) = value
             End Set
         End Property

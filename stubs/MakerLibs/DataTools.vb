@@ -26,7 +26,7 @@ Namespace MyDBTools
         End Function
 
         ''' <summary>Closes what CheckConnection opened; a transaction not committed is rolled back.</summary>
-        Public Shared Sub CloseCn(ByVal parCn As SqlConnection, ByVal parCmd As SqlCommand, ByVal parTrans As SqlTransaction)
+        Public Shared Sub CloseCn(parCn As SqlConnection, parCmd As SqlCommand, parTrans As SqlTransaction)
             If parCmd IsNot Nothing Then parCmd.Dispose()
             If parTrans IsNot Nothing Then parTrans.Dispose()
             If parCn IsNot Nothing Then parCn.Close()
@@ -47,9 +47,9 @@ Namespace ToolsFun
     Public Class MsDbFun
         ''' <summary>The next number of a year in a table: its highest number plus the step, or the
         ''' step when the year has none. parOption is not used here (the controls pass False).</summary>
-        Public Shared Function GetDbTableYearInc(ByVal parTable As String, ByVal parYearField As String, ByVal parYear As Integer,
-                                                 ByVal parNoField As String, ByVal parStep As Integer, ByVal parOption As Boolean,
-                                                 ByVal parCn As SqlConnection, ByVal parTrans As SqlTransaction) As Integer
+        Public Shared Function GetDbTableYearInc(parTable As String, parYearField As String, parYear As Integer,
+                                                 parNoField As String, parStep As Integer, parOption As Boolean,
+                                                 parCn As SqlConnection, parTrans As SqlTransaction) As Integer
             Dim objCmd As SqlCommand = Nothing
             Dim bolOwn As Boolean = MyDBTools.DBSQLTool.CheckConnection(objCmd, parTrans, parCn)
             Try

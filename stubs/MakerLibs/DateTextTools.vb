@@ -8,25 +8,25 @@ Namespace MyExtensionsTools
     Public Module ExtenString
         ''' <summary>Blank gives 0.</summary>
         <Extension()>
-        Public Function ToMyDouble(ByVal parText As String) As Double
+        Public Function ToMyDouble(parText As String) As Double
             If (parText & "").Trim() = "" Then Return 0
             Return CDbl(parText)
         End Function
 
         <Extension()>
-        Public Function ToMyInteger(ByVal parText As String) As Integer
+        Public Function ToMyInteger(parText As String) As Integer
             Return CInt(parText.ToMyDouble())
         End Function
 
         ''' <summary>The number with thousands separators.</summary>
         <Extension()>
-        Public Function ToMyNumberFormat(ByVal parText As String) As String
+        Public Function ToMyNumberFormat(parText As String) As String
             Return parText.ToMyDouble().ToString("#,##0.##")
         End Function
 
         ''' <summary>The number without its thousands separators.</summary>
         <Extension()>
-        Public Function ToMyNumberNonFormat(ByVal parText As String) As String
+        Public Function ToMyNumberNonFormat(parText As String) As String
             Return (parText & "").Replace(",", "")
         End Function
     End Module
@@ -45,13 +45,13 @@ Namespace MyTools
         End Enum
 
         ''' <summary>The last day of a month, as a Cht date; the year is an ROC year unless parADYear.</summary>
-        Public Shared Function GetMonthFinishDate(ByVal parYear As Integer, ByVal parMonth As Integer, ByVal parSplit As DateSplitSymbol,
-                                                  ByVal parFormat As DateFormatType, ByVal parADYear As Boolean) As String
+        Public Shared Function GetMonthFinishDate(parYear As Integer, parMonth As Integer, parSplit As DateSplitSymbol,
+                                                  parFormat As DateFormatType, parADYear As Boolean) As String
             Dim datFirst As New Date(If(parADYear, parYear, parYear + 1911), parMonth, 1)
             Return ToChtDate(datFirst.AddMonths(1).AddDays(-1))
         End Function
 
-        Friend Shared Function ToChtDate(ByVal parDate As Date) As String
+        Friend Shared Function ToChtDate(parDate As Date) As String
             Return (parDate.Year - 1911).ToString("000") & parDate.ToString("/MM/dd", CultureInfo.InvariantCulture)
         End Function
     End Class

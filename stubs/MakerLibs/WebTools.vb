@@ -10,7 +10,7 @@ Namespace MyWebTools
     ''' <summary>Reads and sets a control found by ID under a control (a user control or a grid
     ''' row). An ID that is not there is no error: reading gives "" and the rest do nothing.</summary>
     Public Class ObjCtrlTool
-        Public Shared Function GetCtrlVal(ByVal parCtrl As Control, ByVal parID As String) As Object
+        Public Shared Function GetCtrlVal(parCtrl As Control, parID As String) As Object
             Dim objCtrl As Control = parCtrl.FindControl(parID)
             If TypeOf objCtrl Is ICheckBoxControl Then Return CType(objCtrl, ICheckBoxControl).Checked.ToString()
             If TypeOf objCtrl Is ITextControl Then Return CType(objCtrl, ITextControl).Text
@@ -20,7 +20,7 @@ Namespace MyWebTools
         End Function
 
         ''' <summary>A check box is checked by "1" or "True".</summary>
-        Public Shared Sub SetCtrlVal(ByVal parCtrl As Control, ByVal parID As String, ByVal parValue As Object)
+        Public Shared Sub SetCtrlVal(parCtrl As Control, parID As String, parValue As Object)
             Dim objCtrl As Control = parCtrl.FindControl(parID)
             Dim strValue As String = If(parValue Is Nothing, "", parValue.ToString())
             If TypeOf objCtrl Is ICheckBoxControl Then
@@ -34,13 +34,13 @@ Namespace MyWebTools
             End If
         End Sub
 
-        Public Shared Sub SetCtrlEnabled(ByVal parCtrl As Control, ByVal parID As String, ByVal parEnabled As Boolean)
+        Public Shared Sub SetCtrlEnabled(parCtrl As Control, parID As String, parEnabled As Boolean)
             Dim objCtrl As Control = parCtrl.FindControl(parID)
             If TypeOf objCtrl Is WebControl Then CType(objCtrl, WebControl).Enabled = parEnabled
             If TypeOf objCtrl Is HtmlControl Then CType(objCtrl, HtmlControl).Disabled = Not parEnabled
         End Sub
 
-        Public Shared Sub SetCtrlVisible(ByVal parCtrl As Control, ByVal parID As String, ByVal parVisible As Boolean)
+        Public Shared Sub SetCtrlVisible(parCtrl As Control, parID As String, parVisible As Boolean)
             Dim objCtrl As Control = parCtrl.FindControl(parID)
             If objCtrl IsNot Nothing Then objCtrl.Visible = parVisible
         End Sub
@@ -48,7 +48,7 @@ Namespace MyWebTools
 
     Public Class WebMsgBox
         ''' <summary>Shows the message on the current page as an alert.</summary>
-        Public Shared Sub Show(ByVal parMessage As String)
+        Public Shared Sub Show(parMessage As String)
             Dim objPage As Page = CType(HttpContext.Current.Handler, Page)
             objPage.ClientScript.RegisterStartupScript(GetType(WebMsgBox), "WebMsgBox",
                 "alert(" & HttpUtility.JavaScriptStringEncode(parMessage, True) & ");", True)
@@ -63,7 +63,7 @@ Namespace MyAutoDataCollection
     ''' the column name. A blank value is a null; a number column takes the text as a number.</summary>
     Public Class CollectByAttributes
         ''' <summary>Adds one row to the table from the controls under parCtrl.</summary>
-        Public Shared Sub CollectData(ByVal parCtrl As Control, ByVal parDT As DataTable)
+        Public Shared Sub CollectData(parCtrl As Control, parDT As DataTable)
             Dim objDR As DataRow = parDT.NewRow()
             For Each objCol As DataColumn In parDT.Columns
                 Dim strValue As String = CStr(MyWebTools.ObjCtrlTool.GetCtrlVal(parCtrl, "ctl_" & objCol.ColumnName))
@@ -78,13 +78,13 @@ Namespace MyAutoDataCollection
             parDT.Rows.Add(objDR)
         End Sub
 
-        Public Shared Sub SetDataToCtrl(ByVal parCtrl As Control, ByVal parDR As DataRow)
+        Public Shared Sub SetDataToCtrl(parCtrl As Control, parDR As DataRow)
             For Each objCol As DataColumn In parDR.Table.Columns
                 MyWebTools.ObjCtrlTool.SetCtrlVal(parCtrl, "ctl_" & objCol.ColumnName, parDR(objCol))
             Next
         End Sub
 
-        Public Shared Sub ClearCtrlData(ByVal parCtrl As Control, ByVal parDT As DataTable)
+        Public Shared Sub ClearCtrlData(parCtrl As Control, parDT As DataTable)
             For Each objCol As DataColumn In parDT.Columns
                 MyWebTools.ObjCtrlTool.SetCtrlVal(parCtrl, "ctl_" & objCol.ColumnName, "")
             Next
@@ -92,7 +92,7 @@ Namespace MyAutoDataCollection
 
         Public Class MultipleData
             ''' <summary>Adds one row to the table for each data row of the grid.</summary>
-            Public Shared Sub CollectData(ByVal parGrid As GridView, ByVal parDT As DataTable)
+            Public Shared Sub CollectData(parGrid As GridView, parDT As DataTable)
                 For Each objRow As GridViewRow In parGrid.Rows
                     CollectByAttributes.CollectData(objRow, parDT)
                 Next

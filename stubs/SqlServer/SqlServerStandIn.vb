@@ -14,7 +14,7 @@ Module SqlServerStandIn
     Private strDbFile As String
     Private lngTransNo As Long
 
-    Sub Main(ByVal args() As String)
+    Sub Main(args() As String)
         strDbFile = args(1)
         If Not File.Exists(strDbFile) Then
             Using objCn As SqliteConnection = OpenDb(), objCmd As New SqliteCommand(File.ReadAllText(args(2)), objCn)
@@ -39,7 +39,7 @@ Module SqlServerStandIn
     End Function
 
     ''' <summary>Answers one client's messages, each on its own SQLite connection.</summary>
-    Private Sub Serve(ByVal objClient As TcpClient)
+    Private Sub Serve(objClient As TcpClient)
         Using objCn As SqliteConnection = OpenDb(), objStream As NetworkStream = objClient.GetStream()
             Dim bytType As Byte
             Dim bytMsg As Byte() = ReadMessage(objStream, bytType)
@@ -94,7 +94,7 @@ Module SqlServerStandIn
     End Sub
 
     ''' <summary>Runs the statements and writes their result sets, or an ERROR token.</summary>
-    Private Sub RunSql(ByVal objCn As SqliteConnection, ByVal objOut As BinaryWriter, ByVal strSql As String, ByVal lstParams As List(Of KeyValuePair(Of String, Object)))
+    Private Sub RunSql(objCn As SqliteConnection, objOut As BinaryWriter, strSql As String, lstParams As List(Of KeyValuePair(Of String, Object)))
         Try
             Using objCmd As New SqliteCommand(strSql, objCn)
                 For Each objP As KeyValuePair(Of String, Object) In lstParams
@@ -124,7 +124,7 @@ Module SqlServerStandIn
     End Sub
 
     ''' <summary>COLMETADATA, the rows and a DONE; a column is int, float or nvarchar, every one nullable.</summary>
-    Private Sub WriteResult(ByVal objOut As BinaryWriter, ByVal objRd As SqliteDataReader)
+    Private Sub WriteResult(objOut As BinaryWriter, objRd As SqliteDataReader)
         Dim chrKinds(objRd.FieldCount - 1) As Char
         objOut.Write(CByte(&H81))
         objOut.Write(CUShort(objRd.FieldCount))
@@ -171,7 +171,7 @@ Module SqlServerStandIn
     End Sub
 
     ''' <summary>A parameter's value: int, float, bit or (n)varchar, any of them null.</summary>
-    Private Function ReadValue(ByVal objIn As BinaryReader) As Object
+    Private Function ReadValue(objIn As BinaryReader) As Object
         Dim bytType As Byte = objIn.ReadByte()
         Select Case bytType
             Case &H26, &H6D, &H68 ' INTN, FLTN, BITN
@@ -207,28 +207,28 @@ Module SqlServerStandIn
         Throw New NotSupportedException("Parameter type " & bytType & " is not served.")
     End Function
 
-    Private Sub SkipHeaders(ByVal objIn As BinaryReader)
+    Private Sub SkipHeaders(objIn As BinaryReader)
         objIn.BaseStream.Position = objIn.ReadInt32()
     End Sub
 
-    Private Function Token(ByVal objOut As BinaryWriter, ByVal bytToken As Byte) As BinaryWriter
+    Private Function Token(objOut As BinaryWriter, bytToken As Byte) As BinaryWriter
         objOut.Write(bytToken)
         Return New BinaryWriter(New MemoryStream, Encoding.Unicode)
     End Function
 
     ''' <summary>Writes a token's length and body.</summary>
-    Private Sub EndToken(ByVal objOut As BinaryWriter, ByVal objBody As BinaryWriter)
+    Private Sub EndToken(objOut As BinaryWriter, objBody As BinaryWriter)
         Dim bytBody As Byte() = CType(objBody.BaseStream, MemoryStream).ToArray()
         objOut.Write(CUShort(bytBody.Length))
         objOut.Write(bytBody)
     End Sub
 
-    Private Sub BVarChar(ByVal objOut As BinaryWriter, ByVal strText As String)
+    Private Sub BVarChar(objOut As BinaryWriter, strText As String)
         objOut.Write(CByte(strText.Length))
         objOut.Write(strText.ToCharArray())
     End Sub
 
-    Private Sub Done(ByVal objOut As BinaryWriter, ByVal intStatus As Integer, ByVal lngRows As Long)
+    Private Sub Done(objOut As BinaryWriter, intStatus As Integer, lngRows As Long)
         objOut.Write(CByte(&HFD))
         objOut.Write(CUShort(intStatus))
         objOut.Write(CUShort(0))
@@ -236,7 +236,7 @@ Module SqlServerStandIn
     End Sub
 
     ''' <summary>One message, from packets up to the one marked last; Nothing when the client has gone.</summary>
-    Private Function ReadMessage(ByVal objStream As Stream, ByRef bytType As Byte) As Byte()
+    Private Function ReadMessage(objStream As Stream, ByRef bytType As Byte) As Byte()
         Dim objMsg As New MemoryStream
         Dim bytHead(7) As Byte
         Do
@@ -249,7 +249,7 @@ Module SqlServerStandIn
         Return objMsg.ToArray()
     End Function
 
-    Private Function ReadFull(ByVal objStream As Stream, ByVal bytBuffer As Byte()) As Boolean
+    Private Function ReadFull(objStream As Stream, bytBuffer As Byte()) As Boolean
         Dim intRead As Integer = 0
         Do While intRead < bytBuffer.Length
             Dim intCount As Integer = objStream.Read(bytBuffer, intRead, bytBuffer.Length - intRead)
@@ -260,7 +260,7 @@ Module SqlServerStandIn
     End Function
 
     ''' <summary>Sends a reply as tabular-result packets of at most 4096 bytes.</summary>
-    Private Sub SendMessage(ByVal objStream As Stream, ByVal bytMsg As Byte())
+    Private Sub SendMessage(objStream As Stream, bytMsg As Byte())
         Dim intAt As Integer = 0
         Dim bytPacket As Byte = 1
         Do
