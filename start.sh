@@ -1,12 +1,14 @@
 #!/usr/bin/env bash
 # Builds the example site and starts on 127.0.0.1, with a new database, the SQL Server stand-in
 # (its port from the connection string in example/Web.config), fastcgi-mono-server4 and nginx.
+# "start.sh stop" stops them.
 set -e
 cd "$(dirname "$0")"
 run=/tmp/trlbatch
 port=$(grep -o '127.0.0.1,[0-9]*' example/Web.config | cut -d, -f2)
 pkill -f 'SqlServer.exe|fastcgi-mono-server4' || true
 nginx -p "$PWD/example" -c nginx.conf -g "pid $run/nginx.pid;" -s stop 2>/dev/null || true
+[ "$1" = stop ] && exit
 rm -rf "$run" && mkdir -p "$run"
 dotnet build example/Example.vbproj -nologo -v q
 dotnet build stubs/SqlServer/SqlServer.vbproj -nologo -v q -o "$run/sqlserver"

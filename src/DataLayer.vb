@@ -28,16 +28,10 @@ Namespace Global.DB.TrlBatch.DAT.DAL
                 objCmd.CommandText = parSql
                 For Each objP As ParameterCollection In parSets
                     objCmd.Parameters.Clear()
-                    For Each objKV As KeyValuePair(Of String, Object) In objP
-                        objCmd.Parameters.AddWithValue("@" & objKV.Key, objKV.Value)
+                    For Each strName As String In objP.Keys
+                        objCmd.Parameters.AddWithValue("@" & strName, objP(strName))
                     Next
-                    If parDT Is Nothing Then
-                        objCmd.ExecuteNonQuery()
-                    Else
-                        Using objDA As New SqlDataAdapter(objCmd)
-                            objDA.Fill(parDT)
-                        End Using
-                    End If
+                    If parDT Is Nothing Then objCmd.ExecuteNonQuery() Else Call New SqlDataAdapter(objCmd).Fill(parDT)
                 Next
                 If bolOwn Then parTrans.Commit()
                 Return parDT
@@ -54,26 +48,19 @@ Namespace Global.DB.TrlBatch.DAT.DAL
                 lstColumns.Add(objCol.ColumnName)
             Next
             Dim strWhere As String = " WHERE " & String.Join(" AND ", Array.ConvertAll(parKeys, Function(c) c & " = @" & c))
-            Dim strSql As String
-            Select Case parType
-                Case SqlDMLType.Update
-                    Dim lstSets As List(Of String) = lstColumns.FindAll(Function(c) Array.IndexOf(parKeys, c) < 0)
-                    strSql = "UPDATE " & parTable & " SET " & String.Join(", ", lstSets.ConvertAll(Function(c) c & " = @" & c)) & strWhere
-                Case SqlDMLType.Delete
-                    strSql = "DELETE FROM " & parTable & strWhere
-                Case Else
-                    strSql = "INSERT INTO " & parTable & " (" & String.Join(", ", lstColumns) & ") VALUES (@" & String.Join(", @", lstColumns) & ")"
-            End Select
+            Dim strSql As String = "INSERT INTO " & parTable & " (" & String.Join(", ", lstColumns) & ") VALUES (@" & String.Join(", @", lstColumns) & ")"
+            If parType = SqlDMLType.Delete Then strSql = "DELETE FROM " & parTable & strWhere
+            If parType = SqlDMLType.Update Then
+                strSql = "UPDATE " & parTable & " SET " & String.Join(", ", lstColumns.FindAll(Function(c) Array.IndexOf(parKeys, c) < 0).ConvertAll(Function(c) c & " = @" & c)) & strWhere
+            End If
 
-            Dim lstSets2 As New List(Of ParameterCollection)
+            Dim lstSets As New List(Of ParameterCollection)
             For Each objDR As DataRow In parDT.Rows
                 Dim objP As New ParameterCollection
-                For Each strColumn As String In lstColumns
-                    objP(strColumn) = objDR(strColumn)
-                Next
-                lstSets2.Add(objP)
+                lstColumns.ForEach(Sub(c) objP(c) = objDR(c))
+                lstSets.Add(objP)
             Next
-            RunSql(strSql, lstSets2, Nothing, parCn, parTrans)
+            RunSql(strSql, lstSets, Nothing, parCn, parTrans)
         End Sub
 
         Public Function Params(parYear As Integer, parNo As Integer) As ParameterCollection
@@ -91,15 +78,13 @@ Namespace Global.DB.TrlBatch.DAT.DAL
 
         ''' <summary>The header of one year and number; parP gets the parameters it was read with.
         ''' The controls pass Nothing for the three conditions between, and none is applied.</summary>
-        Public Shared Function GetSelectDT(parYear As Integer, parNo As Integer, parCond1 As Object, parCond2 As Object,
-                                           parCond3 As Object, ByRef parP As ParameterCollection, parCmd As SqlCommand,
-                                           parCn As SqlConnection, parTrans As SqlTransaction) As DataTable
+        Public Shared Function GetSelectDT(parYear As Integer, parNo As Integer, parCond1 As Object, parCond2 As Object, parCond3 As Object,
+                                           ByRef parP As ParameterCollection, parCmd As SqlCommand, parCn As SqlConnection, parTrans As SqlTransaction) As DataTable
             parP = Params(parYear, parNo)
             Return RunSql("SELECT * FROM cashMain2 WHERE csmYear = @csmYear AND csmNo = @csmNo", {parP}, GetEmptyDT(), parCn, parTrans)
         End Function
 
-        Public Shared Sub AutoUpdateDataToDBSrv(parDT As DataTable, parType As SqlDMLType, parCmd As SqlCommand,
-                                                parCn As SqlConnection, parTrans As SqlTransaction)
+        Public Shared Sub AutoUpdateDataToDBSrv(parDT As DataTable, parType As SqlDMLType, parCmd As SqlCommand, parCn As SqlConnection, parTrans As SqlTransaction)
             WriteRows(parDT, "cashMain2", {"csmYear", "csmNo"}, parType, parCn, parTrans)
         End Sub
     End Class
@@ -118,14 +103,12 @@ Namespace Global.DB.TrlBatch.DAT.DAL
                           {Params(parYear, parNo)}, GetEmptyDT(), Nothing, Nothing)
         End Function
 
-        Public Shared Sub AutoUpdateDataToDBSrv(parDT As DataTable, parType As SqlDMLType, parCmd As SqlCommand,
-                                                parCn As SqlConnection, parTrans As SqlTransaction)
+        Public Shared Sub AutoUpdateDataToDBSrv(parDT As DataTable, parType As SqlDMLType, parCmd As SqlCommand, parCn As SqlConnection, parTrans As SqlTransaction)
             WriteRows(parDT, "cashDtl2", {"csmYear", "csmNo", "csmOrderFlag"}, parType, parCn, parTrans)
         End Sub
 
         ''' <summary>Removes the line of that order number, or with 0 every line of the batch.</summary>
-        Public Shared Sub DeleteData(parYear As Integer, parNo As Integer, parOrderFlag As Integer, parCmd As SqlCommand,
-                                     parCn As SqlConnection, parTrans As SqlTransaction)
+        Public Shared Sub DeleteData(parYear As Integer, parNo As Integer, parOrderFlag As Integer, parCmd As SqlCommand, parCn As SqlConnection, parTrans As SqlTransaction)
             Dim objP As ParameterCollection = Params(parYear, parNo)
             objP("csmOrderFlag") = parOrderFlag
             RunSql("DELETE FROM cashDtl2 WHERE csmYear = @csmYear AND csmNo = @csmNo AND (@csmOrderFlag = 0 OR csmOrderFlag = @csmOrderFlag)",
@@ -137,24 +120,20 @@ End Namespace
 
 Namespace Global.DB.MixBatch.DAT
 
-    ''' <summary>Batch numbers, which the batches of every kind of a year share.</summary>
+    ''' <summary>Batch numbers, which the batches of every kind in a year share.</summary>
     Public Class MixBatchFun
         ''' <summary>One above the highest batch number of the year (parFlag, True from the controls, is not used).</summary>
-        Public Shared Function GetNewMixBatchNo(parYear As Integer, parFlag As Boolean, parCn As SqlConnection,
-                                                parTrans As SqlTransaction) As String
-            Dim objDT As DataTable = DB.TrlBatch.DAT.DAL.RunSql(
-                "SELECT COALESCE(MAX(CAST(csmBatchNo AS int)), 0) + 1 FROM cashMain2 WHERE csmYear = @csmYear",
-                {New ParameterCollection From {{"csmYear", parYear}}}, New DataTable, parCn, parTrans)
-            Return CStr(objDT.Rows(0)(0))
+        Public Shared Function GetNewMixBatchNo(parYear As Integer, parFlag As Boolean, parCn As SqlConnection, parTrans As SqlTransaction) As String
+            Return CStr(DB.TrlBatch.DAT.DAL.RunSql("SELECT COALESCE(MAX(CAST(csmBatchNo AS int)), 0) + 1 FROM cashMain2 WHERE csmYear = @csmYear",
+                                                   {New ParameterCollection From {{"csmYear", parYear}}}, New DataTable, parCn, parTrans).Rows(0)(0))
         End Function
 
         ''' <summary>Throws unless the batch number is stored in the year for batch parCsmNo alone
         ''' (the two flags, True from the controls, are not used).</summary>
-        Public Shared Sub ChkCsmBatchNo(parBatchNo As String, parYear As Integer, parCsmNo As Integer, parFlag1 As Boolean,
-                                        parFlag2 As Boolean, parCn As SqlConnection, parTrans As SqlTransaction)
-            Dim objP As New ParameterCollection From {{"csmYear", parYear}, {"csmBatchNo", parBatchNo}}
-            Dim objDT As DataTable = DB.TrlBatch.DAT.DAL.RunSql(
-                "SELECT csmNo FROM cashMain2 WHERE csmYear = @csmYear AND csmBatchNo = @csmBatchNo", {objP}, New DataTable, parCn, parTrans)
+        Public Shared Sub ChkCsmBatchNo(parBatchNo As String, parYear As Integer, parCsmNo As Integer, parFlag1 As Boolean, parFlag2 As Boolean,
+                                        parCn As SqlConnection, parTrans As SqlTransaction)
+            Dim objDT As DataTable = DB.TrlBatch.DAT.DAL.RunSql("SELECT csmNo FROM cashMain2 WHERE csmYear = @csmYear AND csmBatchNo = @csmBatchNo",
+                                                                {New ParameterCollection From {{"csmYear", parYear}, {"csmBatchNo", parBatchNo}}}, New DataTable, parCn, parTrans)
             If objDT.Rows.Count <> 1 OrElse CInt(objDT.Rows(0)(0)) <> parCsmNo Then
                 Throw New Exception("Batch number " & parBatchNo & " of year " & parYear & " is not held by batch " & parCsmNo & " alone.")
             End If

@@ -14,7 +14,6 @@ Namespace MyWebTools
             Dim objCtrl As Control = parCtrl.FindControl(parID)
             If TypeOf objCtrl Is ICheckBoxControl Then Return CType(objCtrl, ICheckBoxControl).Checked.ToString()
             If TypeOf objCtrl Is ITextControl Then Return CType(objCtrl, ITextControl).Text
-            If TypeOf objCtrl Is HyperLink Then Return CType(objCtrl, HyperLink).Text
             If TypeOf objCtrl Is HtmlInputControl Then Return CType(objCtrl, HtmlInputControl).Value
             Return ""
         End Function
@@ -27,8 +26,6 @@ Namespace MyWebTools
                 CType(objCtrl, ICheckBoxControl).Checked = (strValue = "1" OrElse strValue = "True")
             ElseIf TypeOf objCtrl Is ITextControl Then
                 CType(objCtrl, ITextControl).Text = strValue
-            ElseIf TypeOf objCtrl Is HyperLink Then
-                CType(objCtrl, HyperLink).Text = strValue
             ElseIf TypeOf objCtrl Is HtmlInputControl Then
                 CType(objCtrl, HtmlInputControl).Value = strValue
             End If
