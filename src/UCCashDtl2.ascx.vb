@@ -329,8 +329,8 @@ Public Class UCCashDtl2
 
         objCmd = Nothing
         ' When CheckConnection reports an inner transaction, this method commits, rolls back
-        ' and closes it itself, and shows the error instead of throwing it. Otherwise the
-        ' caller's transaction is left open and errors go back to the caller.
+        ' and closes it itself. Otherwise the caller's transaction is left open. Errors go back
+        ' to the caller either way.
         isInnerTrans = MyDBTools.DBSQLTool.CheckConnection(objCmd, parTrans, objCn)
 
         Try
@@ -340,10 +340,8 @@ Public Class UCCashDtl2
         Catch ex As Exception
             If isInnerTrans Then
                 parTrans.Rollback()
-                MyWebTools.WebMsgBox.Show(ex.Message)
-            Else
-                Throw ex
             End If
+            Throw ex
         Finally
             If isInnerTrans Then MyDBTools.DBSQLTool.CloseCn(objCn, objCmd, parTrans)
         End Try
@@ -390,10 +388,8 @@ Public Class UCCashDtl2
         Catch ex As Exception
             If isInnerTrans Then
                 parTrans.Rollback()
-                MyWebTools.WebMsgBox.Show(ex.Message)
-            Else
-                Throw ex
             End If
+            Throw ex
         Finally
             If isInnerTrans Then MyDBTools.DBSQLTool.CloseCn(objCn, objCmd, parTrans)
         End Try

@@ -108,15 +108,24 @@ Public Class CashBatchTests
 
     <Fact>
     Public Sub AFailingSaveRollsBack()
-        ' The lines own their transaction: a voucher twice in one batch fails, the message is
-        ' shown as an alert, and the deleted lines are back.
+        ' The lines own their transaction: a voucher twice in one batch fails, the error goes to
+        ' the page, which stays in its mode, and the deleted lines are back.
         Seed(106)
         Dim objPage As New Browser("?no=106")
         objPage.Click("btnEdit")
         objPage.Click("btnAddLine", "txtWordNum", "A1", "txtMoney", "1")
         objPage.Click("btnSave")
-        Assert.Contains("alert(""", objPage.Page)
+        Assert.Matches("lblMessage"">[^<]+<", objPage.Page)
+        Assert.DoesNotContain("disabled", objPage.Input("ctl_CsmMemo"))
         Assert.Equal("A1:5:0:0: A2:7:0:0:", Lines(106))
+
+        Dim objAddTwice As New Browser("")
+        objAddTwice.Click("btnAdd")
+        objAddTwice.Click("btnAddLine", "txtWordNum", "B1", "txtMoney", "1")
+        objAddTwice.Click("btnAddLine", "txtWordNum", "B1", "txtMoney", "2")
+        objAddTwice.Click("btnSave")
+        Assert.Matches("lblMessage"">[^<]+<", objAddTwice.Page)
+        Assert.Equal("", Lines(CInt(objAddTwice.Value("ctl_CsmNo"))))
 
         ' The header throws to the page: its number was taken meanwhile, and nothing is written.
         Dim objAdd As New Browser("")
