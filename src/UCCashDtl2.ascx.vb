@@ -208,14 +208,11 @@ Public Class UCCashDtl2
     End Sub
 
     Private Sub BindGridData()
-        Dim dtSession As DataTable
-
         With GV_cashDtl2
             ' In Add and Edit the grid binds to the table kept in session under
             ' strCtrlSessionID, which EditData fills, not to objGridDT.
             If Me.PageAction = PageAction.Add OrElse Me.PageAction = PageAction.Edit Then
-                dtSession = CType(Session(strCtrlSessionID), DataTable)
-                .DataSource = dtSession
+                .DataSource = Session(strCtrlSessionID)
             Else
                 .DataSource = objGridDT
             End If

@@ -110,7 +110,7 @@ Partial Public Class UCCashMain2
 
     Public Function GetUCDataSource(Optional ByRef parEmptyDT As DataTable = Nothing)
 
-        Dim objXsmKind As String
+        Dim objCsmKind As String
 
         Dim objDR As DataRow
 
@@ -118,13 +118,13 @@ Partial Public Class UCCashMain2
 
         CollectData(Me, parEmptyDT)
 
-        objXsmKind = PageParamsBox.Item("csmKind").ToString()
+        objCsmKind = PageParamsBox.Item("csmKind").ToString()
         ' A non-empty csmKind from the page parameters overwrites csmKind on every collected row.
         ' An empty one leaves the collected values alone.
-        If objXsmKind <> "" Then
+        If objCsmKind <> "" Then
 
             For Each objDR In parEmptyDT.Rows
-                objDR.Item("csmKind") = objXsmKind
+                objDR.Item("csmKind") = objCsmKind
             Next
         End If
         Return parEmptyDT
@@ -167,7 +167,7 @@ Partial Public Class UCCashMain2
             Dim objP1 As MyDBTools.DBBaseTool.ParameterCollection
             Dim objCommand As SqlClient.SqlCommand
             Dim objConnection As SqlClient.SqlConnection
-            Dim objTransation As SqlClient.SqlTransaction
+            Dim objTransaction As SqlClient.SqlTransaction
 
             If csmYear = 0 Then csmYear = SessionManager.Default_Year
 
@@ -179,9 +179,9 @@ Partial Public Class UCCashMain2
 
             objCommand = Nothing
             objConnection = Nothing
-            objTransation = Nothing
+            objTransaction = Nothing
 
-            objTable = CashMain2.GetSelectDT(objParYear, objParCsmNo, Nothing, Nothing, Nothing, objP1, objCommand, objConnection, objTransation)
+            objTable = CashMain2.GetSelectDT(objParYear, objParCsmNo, Nothing, Nothing, Nothing, objP1, objCommand, objConnection, objTransaction)
 
 
             ' With no matching record the controls are cleared rather than left showing the
