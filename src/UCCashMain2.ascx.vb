@@ -171,17 +171,14 @@ Partial Public Class UCCashMain2
 
             If csmYear = 0 Then csmYear = SessionManager.Default_Year
 
-            Dim objParYear As Integer = csmYear
-            ' When no number is set, -1 is passed to the select instead of 0.
-            Dim objParCsmNo As Integer = IIf(csmNo = 0, -1, csmNo)
-
             objP1 = Nothing
 
             objCommand = Nothing
             objConnection = Nothing
             objTransaction = Nothing
 
-            objTable = CashMain2.GetSelectDT(objParYear, objParCsmNo, Nothing, Nothing, Nothing, objP1, objCommand, objConnection, objTransaction)
+            ' When no number is set, -1 is passed to the select instead of 0.
+            objTable = CashMain2.GetSelectDT(csmYear, IIf(csmNo = 0, -1, csmNo), Nothing, Nothing, Nothing, objP1, objCommand, objConnection, objTransaction)
 
 
             ' With no matching record the controls are cleared rather than left showing the
